@@ -191,8 +191,9 @@ Public Class Mainform
                     If relays.Contains(0) Then Continue For
                     Dim pos As Single() = relays.Select(Function(rl) electrodePosition(P, rl)).ToArray()
                     Dim factor As Double = geometricFactor(pos(0) * P.Elspacing, pos(1) * P.Elspacing, pos(2) * P.Elspacing, pos(3) * P.Elspacing)
-                    apr.Rhoa01.Add(CSng(factor * halfSwing(1 + c, first) / dI))
-                    apr.Ra01.Add(New Pointvalue With {.X = pos.Average(), .Y = Math.Abs(pos(0) + pos(1) - pos(2) - pos(3)) / 4})
+                    Dim rho As Single = factor * halfSwing(1 + c, first) / dI
+                    apr.Rhoa01.Add(rho)
+                    apr.Ra01.Add(New Pointvalue With {.X = pos.Average(), .Y = Math.Abs(pos(0) + pos(1) - pos(2) - pos(3)) / 4, .Value = rho})
                 Next
             Next
         End Using
