@@ -1,13 +1,15 @@
 ''' <summary>The measurement-job classes: measureTask, SubJobList, ScheduledJob and Sub_Fun.</summary>
 Public Class JobTests
-    ''' <summary>Two switch boxes, relays 1-12 and 13-24 laid downward, so relay 13 is electrode 24.</summary>
-    Private Function Task(arraytype As Integer, Optional elStart As Integer = 1, Optional elEnd As Integer = 24, Optional elInc As Integer = 1) As measureTask
+    ''' <summary>By default two switch boxes, relays 1-12 and 13-24 laid downward, so relay 13 is electrode 24.</summary>
+    Private Function Task(arraytype As Integer, Optional elStart As Integer = 1, Optional elEnd As Integer = 24, Optional elInc As Integer = 1,
+                          Optional noAdChUse As Integer = 10, Optional relayNo As Integer(,) = Nothing) As measureTask
         Dim t As New measureTask("DC")
         t.mParam.Arraytype = arraytype
         t.mParam.ElStart = elStart
         t.mParam.ElEnd = elEnd
         t.mParam.ElInc = elInc
-        t.MakeCmd(New Mainform.switchBox With {.noSB = 2, .relayNo = {{1, 12, 0, 0}, {24, 13, 0, 0}}}, 24)
+        t.mParam.NoAdChUse = noAdChUse
+        t.MakeCmd(New Mainform.switchBox With {.noSB = 2, .relayNo = If(relayNo, {{1, 12, 0, 0}, {24, 13, 0, 0}})}, 24)
         Return t
     End Function
 
@@ -42,11 +44,7 @@ Public Class JobTests
 
     <Fact>
     Public Sub DipoleDipoleChunksShareAnElectrode()
-        Dim t As New measureTask("DC")
-        t.mParam.ElStart = 1
-        t.mParam.ElEnd = 24
-        t.mParam.NoAdChUse = 4
-        t.MakeCmd(New Mainform.switchBox With {.noSB = 2, .relayNo = {{1, 12, 0, 0}, {24, 13, 0, 0}}}, 24)
+        Dim t As measureTask = Task(0, noAdChUse:=4)
         Assert.Equal({1, 2, 3, 4, 5, 6, 7}, Row(t.mParam.Cmds, 0))
         Assert.Equal({1, 2, 7, 8, 9, 10, 11}, Row(t.mParam.Cmds, 1))
         Assert.Equal({1, 2, 11, 12, 24, 0, 0}, Row(t.mParam.Cmds, 2))
@@ -81,10 +79,7 @@ Public Class JobTests
 
     <Fact>
     Public Sub RangeStartingAtZeroIsLeftOut()
-        Dim t As New measureTask("DC")
-        t.mParam.ElStart = 1
-        t.mParam.ElEnd = 5
-        t.MakeCmd(New Mainform.switchBox With {.noSB = 2, .relayNo = {{0, 9, 3, 1}, {4, 5, 0, 7}}}, 9)
+        Dim t As measureTask = Task(0, 1, 5, relayNo:={{0, 9, 3, 1}, {4, 5, 0, 7}})
         ' Relays 3, 2, 1 of box 1's second range, then 4, 5 of box 2's first.
         Assert.Equal({3, 2, 0, 0}, Row(t.cParam.TestCmds, 0))
         Assert.Equal({1, 4, 0, 0}, Row(t.cParam.TestCmds, 2))
