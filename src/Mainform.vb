@@ -98,10 +98,13 @@ Public Class Mainform
     End Sub
 
     ''' <summary>
-    ''' Relays A, B (current) and M, N (potential) of receiver channel c (0-based) in command row k,
-    ''' from the columns measureTask fills for the array type. M or N is 0 for a channel not in use.
+    ''' Pseudo-section point and geometric factor K of receiver channel c (0-based) in command row k,
+    ''' or Nothing for a channel not in use. A, B (current) and M, N (potential) are the columns
+    ''' measureTask fills for the array type. Positions are in electrode units with the first
+    ''' measured electrode at 0: X is the mean of the four, Y half the distance between the centres
+    ''' of the two pairs; K takes them in metres.
     ''' </summary>
-    Public Shared Function channelRelays(P As measureTask.ControlParameter, k As Integer, c As Integer) As Integer()
+    Public Shared Function channelPoint(P As measureTask.ControlParameter, k As Integer, c As Integer) As Tuple(Of Pointvalue, Double)
         Dim colM As Integer = 2 + c
         Dim colN As Integer = 3 + c
         If P.Arraytype <> 0 Then
@@ -112,17 +115,12 @@ Public Class Mainform
                 colN = P.NoAdChUse + 2
             End If
         End If
-        Return {P.Cmds(k, 0), P.Cmds(k, 1), P.Cmds(k, colM), P.Cmds(k, colN)}
-    End Function
-
-    ''' <summary>Position of a relay's electrode in electrode units, the first measured one at 0.</summary>
-    Public Shared Function electrodePosition(P As measureTask.ControlParameter, relay As Integer) As Single
-        Return (P.electrodes(relay) - P.ElStart) / P.ElInc
-    End Function
-
-    ''' <summary>Geometric factor of electrodes A, B, M, N at positions in metres.</summary>
-    Public Shared Function geometricFactor(a As Single, b As Single, m As Single, n As Single) As Double
-        Return 2 * Math.PI / (1 / Math.Abs(a - m) - 1 / Math.Abs(a - n) - 1 / Math.Abs(b - m) + 1 / Math.Abs(b - n))
+        Dim relays As Integer() = {P.Cmds(k, 0), P.Cmds(k, 1), P.Cmds(k, colM), P.Cmds(k, colN)}
+        If relays.Contains(0) Then Return Nothing
+        Dim pos As Single() = relays.Select(Function(r) CSng((P.electrodes(r) - P.ElStart) / P.ElInc)).ToArray()
+        Dim m As Single() = pos.Select(Function(x) x * P.Elspacing).ToArray()
+        Dim factor As Double = 2 * Math.PI / (1 / Math.Abs(m(0) - m(2)) - 1 / Math.Abs(m(0) - m(3)) - 1 / Math.Abs(m(1) - m(2)) + 1 / Math.Abs(m(1) - m(3)))
+        Return Tuple.Create(New Pointvalue With {.X = pos.Average(), .Y = Math.Abs(pos(0) + pos(1) - pos(2) - pos(3)) / 4}, factor)
     End Function
 
     ''' <summary>
@@ -187,13 +185,11 @@ Public Class Mainform
                 ' Tx I is recorded with inverted sign.
                 Dim dI As Double = -halfSwing(nCols - 1, first)
                 For c As Integer = 0 To Math.Min(nCols - 3, P.NoAdChUse) - 1
-                    Dim relays As Integer() = channelRelays(P, k, c)
-                    If relays.Contains(0) Then Continue For
-                    Dim pos As Single() = relays.Select(Function(rl) electrodePosition(P, rl)).ToArray()
-                    Dim factor As Double = geometricFactor(pos(0) * P.Elspacing, pos(1) * P.Elspacing, pos(2) * P.Elspacing, pos(3) * P.Elspacing)
-                    Dim rho As Single = factor * halfSwing(1 + c, first) / dI
-                    apr.Rhoa01.Add(rho)
-                    apr.Ra01.Add(New Pointvalue With {.X = pos.Average(), .Y = Math.Abs(pos(0) + pos(1) - pos(2) - pos(3)) / 4, .Value = rho})
+                    Dim channel As Tuple(Of Pointvalue, Double) = channelPoint(P, k, c)
+                    If channel Is Nothing Then Continue For
+                    channel.Item1.Value = channel.Item2 * halfSwing(1 + c, first) / dI
+                    apr.Rhoa01.Add(channel.Item1.Value)
+                    apr.Ra01.Add(channel.Item1)
                 Next
             Next
         End Using

@@ -60,11 +60,9 @@ Public Module Device
             For k As Integer = 0 To P.NoCmd - 1
                 Dim dV(nCols - 4) As Double
                 For c As Integer = 0 To Math.Min(nCols - 3, P.NoAdChUse) - 1
-                    Dim relays As Integer() = Mainform.channelRelays(P, k, c)
-                    If relays.Contains(0) Then Continue For
-                    Dim pos As Single() = relays.Select(Function(r) Mainform.electrodePosition(P, r)).ToArray()
-                    Dim rho As Single = ModelRho(pos.Average(), Math.Abs(pos(0) + pos(1) - pos(2) - pos(3)) / 4, nEl)
-                    dV(c) = rho * TxCurrent / Mainform.geometricFactor(pos(0) * P.Elspacing, pos(1) * P.Elspacing, pos(2) * P.Elspacing, pos(3) * P.Elspacing)
+                    Dim channel As Tuple(Of Pointvalue, Double) = Mainform.channelPoint(P, k, c)
+                    If channel Is Nothing Then Continue For
+                    dV(c) = ModelRho(channel.Item1.X, channel.Item1.Y, nEl) * TxCurrent / channel.Item2
                 Next
                 Dim i As Integer = 0
                 For cycle As Integer = 0 To 2 * P.NoStack - 1
