@@ -453,13 +453,13 @@ Public Class measureTask
                 For j = 0 To Math.Ceiling(mParam.NoCh(i) / mParam.NoAdChUse) - 1
                     mParam.Cmds(k, 0) = mParam.Cmd1(i, 0)
                     mParam.Cmds(k, 1) = mParam.Cmd1(i, 1)
-                    ' At most 5 potential electrodes per command. Each goes in an even column
-                    ' 2..10, with Cmd1 column 12 in the odd column after it; column 12 holds the
-                    ' final electrode when MaxN is 10.
-                    For n = noCmd + 2 To Math.Min(5 + noCmd + 2, mParam.NoCh(i) + 2) - 1
+                    ' At most NoAdChUse potential electrodes per command. Each goes in an even
+                    ' column from 2, with the final electrode, Cmd1 column MaxN+2, in the odd column
+                    ' after it.
+                    For n = noCmd + 2 To Math.Min(mParam.NoAdChUse + noCmd + 2, mParam.NoCh(i) + 2) - 1
                         'parallel connection for final electrode
                         mParam.Cmds(k, (n - noCmd - 1) * 2) = mParam.Cmd1(i, n) '1,8,10,11
-                        mParam.Cmds(k, (n - noCmd - 1) * 2 + 1) = mParam.Cmd1(i, 12)
+                        mParam.Cmds(k, (n - noCmd - 1) * 2 + 1) = mParam.Cmd1(i, mParam.MaxN + 2)
                     Next
                     mParam.NoCmd += 1
                     noCmd += mParam.NoAdChUse

@@ -2,9 +2,10 @@
 Public Class JobTests
     ''' <summary>By default two switch boxes, relays 1-12 and 13-24 laid downward, so relay 13 is electrode 24.</summary>
     Private Function Task(arraytype As Integer, Optional elStart As Integer = 1, Optional elEnd As Integer = 24, Optional elInc As Integer = 1,
-                          Optional noAdChUse As Integer = 10, Optional relayNo As Integer(,) = Nothing) As measureTask
+                          Optional noAdChUse As Integer = 10, Optional relayNo As Integer(,) = Nothing, Optional maxN As Integer = 10) As measureTask
         Dim t As New measureTask("DC")
         t.mParam.Arraytype = arraytype
+        t.mParam.MaxN = maxN
         t.mParam.ElStart = elStart
         t.mParam.ElEnd = elEnd
         t.mParam.ElInc = elInc
@@ -54,8 +55,11 @@ Public Class JobTests
 
     <Fact>
     Public Sub SchlumbergerAndWennerUseTheFinalElectrodeInParallel()
-        Assert.Equal({1, 2, 3, 13, 4, 13, 5, 13, 6, 13, 7, 13, 0}, Row(Task(1).mParam.Cmds, 0).Take(13))
-        Assert.Equal({1, 3, 4, 13, 5, 13, 6, 13, 7, 13, 8, 13, 0}, Row(Task(2).mParam.Cmds, 1).Take(13))
+        ' Each of a row's ten potential electrodes is paired with the final one, relay 13.
+        Dim paired = Function(els As IEnumerable(Of Integer)) els.SelectMany(Function(e) {e, 13})
+        Assert.Equal({1, 2}.Concat(paired(Enumerable.Range(3, 10))).Concat({0}), Row(Task(1).mParam.Cmds, 0))
+        Assert.Equal({1, 3}.Concat(paired(Enumerable.Range(4, 9).Concat({24}))).Concat({0}), Row(Task(2).mParam.Cmds, 1))
+        Assert.Equal({1, 2}.Concat(paired(Enumerable.Range(3, 6))).Concat(New Integer(8) {}), Row(Task(2, maxN:=6).mParam.Cmds, 0))
         PredefinedValues.relay2023 = False
         Try
             Dim t As measureTask = Task(2)

@@ -67,10 +67,11 @@ Public Class ProcessingTests
 
     <Fact>
     Public Sub ChannelsWithoutElectrodesAreSkipped()
-        ' The 2023 relay layout gives Wenner at most 5 channels a command; dipole-dipole uses 10.
+        ' Wenner in the 2023 relay layout and dipole-dipole both use 10 channels a command, fewer
+        ' toward the line's end.
         Mainform.DCraw2apr(DCWenner & ".json")
         Mainform.DCraw2apr(DCDipole & ".json")
-        Assert.Equal(17 * 5 + 4 + 3 + 2 + 1, Aprj(Mainform.dirstruct.DCProcessedDir, DCWenner).Rhoa01.Count)
+        Assert.Equal(12 * 10 + 9 * 10 / 2, Aprj(Mainform.dirstruct.DCProcessedDir, DCWenner).Rhoa01.Count)
         Assert.Equal(12 * 10 + 9 * 10 / 2, Aprj(Mainform.dirstruct.DCProcessedDir, DCDipole).Rhoa01.Count)
     End Sub
 
