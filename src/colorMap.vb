@@ -178,7 +178,9 @@ Public Class colorMap
     ''' Picks the rhoRange entries nearest to the file's Rhoamin and Rhoamax. Both the apparent and
     ''' the model scales start from these entries. Rhoamin and Rhoamax are rounded with CInt first.
     ''' On a tie, the strict &lt; keeps the lower index. For example, with neighbouring entries 30
-    ''' and 50 and Rhoamin 37, the distances are 7 and 13, so 30 is chosen.
+    ''' and 50 and Rhoamin 37, the distances are 7 and 13, so 30 is chosen. When both pick the same
+    ''' entry, the maximum takes the next one up (at the top of rhoRange, the minimum the one
+    ''' below), so the scales keep a range.
     ''' </summary>
     Sub findnearestindex()
         PredefinedValues.iaprmin = -1
@@ -210,6 +212,11 @@ Public Class colorMap
             rtbox_fileinfo.Clear()
             rtbox_fileinfo.AppendText(ex.ToString)
         End Try
+        If PredefinedValues.iaprmin = PredefinedValues.iaprmax Then
+            If PredefinedValues.iaprmax < PredefinedValues.rhoRange.GetUpperBound(0) Then PredefinedValues.iaprmax += 1 Else PredefinedValues.iaprmin -= 1
+            PredefinedValues.imodmin = PredefinedValues.iaprmin
+            PredefinedValues.imodmax = PredefinedValues.iaprmax
+        End If
         colorAdj.apprMin = PredefinedValues.rhoRange(PredefinedValues.iaprmin)
         colorAdj.apprMax = PredefinedValues.rhoRange(PredefinedValues.iaprmax)
         colorAdj.modrMin = PredefinedValues.rhoRange(PredefinedValues.imodmin)

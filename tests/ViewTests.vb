@@ -69,6 +69,24 @@ Public Class ViewTests
     End Sub
 
     <Fact>
+    Public Sub UniformGroundIsDrawnWithAColourRange()
+        Dim view As colorMap = form.dataView
+        view.fileListBox.SelectedIndex = 0
+        FindButton(view.tabPage, "ReCal App Rho").PerformClick()
+        Dim aprj As String = Path.Combine(Mainform.dirstruct.DCProcessedDir, DCDipole & ".aprj")
+        Dim apr = Newtonsoft.Json.JsonConvert.DeserializeObject(Of Mainform.dcData)(File.ReadAllText(aprj))
+        apr.Rhoa01 = apr.Rhoa01.Select(Function(v) 100.0F).ToList()
+        apr.Ra01.ForEach(Sub(p) p.Value = 100)
+        apr.Rhoamin = 100
+        apr.Rhoamax = 100
+        File.WriteAllText(aprj, Newtonsoft.Json.JsonConvert.SerializeObject(apr))
+        view.fileListBox.SelectedIndex = 1
+        view.fileListBox.SelectedIndex = 0
+        ' 100 is the scale's minimum, with the next rhoRange entry above it as the maximum.
+        Assert.True(IsBlue(ColourAt(Snapshot(view.pictureBox), 11.25, 3.25, 20)))
+    End Sub
+
+    <Fact>
     Public Sub ViewTSPlotsOneCommandAndStepsThroughThem()
         Dim view As TimeSeriesView = form.viewTS
         form.Controls.OfType(Of TabControl)().Single().SelectedTab = view.tabPage
