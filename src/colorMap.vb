@@ -952,6 +952,7 @@ Public Class colorMap
     Private Sub resetDrawArea()
         setDrawParam()
         setDrawArea()
+        resizePictureBox()
     End Sub
 
     ''' <summary>
@@ -1149,14 +1150,15 @@ Public Class colorMap
     End Sub
 
     ''' <summary>
-    ''' Width is 2 base units of margin, plus the electrode span, plus 4 base units for the colour
-    ''' bars. Below 24 electrodes, 24 is used, so the box never gets narrower. For example, 24
-    ''' electrodes at zoom 1 gives 40 + 460 + 80 = 580 px, and the height is 280 px.
+    ''' The box size at zoom 1, which resizePictureBox scales. Width is 2 base units of margin, plus
+    ''' the electrode span, plus 4 base units for the colour bars. Below 24 electrodes, 24 is used,
+    ''' so the box never gets narrower. For example, 24 electrodes gives 40 + 460 + 80 = 580 px, and
+    ''' the height is 280 px.
     ''' </summary>
     Private Sub setDrawParam()
         elLen = CInt(baseUnit * zoomV)
-        pictureBoxWidth = (baseUnit * 2) + Convert.ToInt32(elLen * (nEl - 1)) + (baseUnit * 4)
-        If nEl < 24 Then pictureBoxWidth = (baseUnit * 2) + Convert.ToInt32(elLen * (nEl0 - 1)) + (baseUnit * 4)
+        pictureBoxWidth = (baseUnit * 2) + Convert.ToInt32(baseUnit * (nEl - 1)) + (baseUnit * 4)
+        If nEl < 24 Then pictureBoxWidth = (baseUnit * 2) + Convert.ToInt32(baseUnit * (nEl0 - 1)) + (baseUnit * 4)
         pictureBoxHeight = (baseUnit * 14) + 0
     End Sub
 

@@ -63,7 +63,11 @@ Public Class ViewTests
 
         Dim width As Integer = view.pictureBox.Width
         FindButton(view.tabPage, "+").PerformClick()
-        Assert.True(view.pictureBox.Width > width)
+        Dim zoomed As Size = view.pictureBox.Size
+        Assert.True(zoomed.Width > width)
+        ' Another file of 24 electrodes, picked while zoomed, keeps the zoomed box.
+        view.fileListBox.SelectedIndex = 1
+        Assert.Equal(zoomed, view.pictureBox.Size)
         FindButton(view.tabPage, "-").PerformClick()
         Assert.Equal(width, view.pictureBox.Width)
     End Sub
