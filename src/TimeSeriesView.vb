@@ -134,11 +134,13 @@ Public Class TimeSeriesView
     End Sub
 
     ''' <summary>
-    ''' Loads the control parameters of the selected JSON file and shows them. Any exception is
-    ''' swallowed, so P keeps its previous value and the info box may be left partly filled.
+    ''' Loads the control parameters of the selected JSON file and shows them. P is reset first, so
+    ''' a file that can't be read leaves it without a FileNameBase. Any exception is swallowed, and
+    ''' the info box may be left partly filled.
     ''' </summary>
     Public Sub readJson()
         Try
+            P = New measureTask.ControlParameter
             ' A name holding a directory separator is used as a full path; a bare name is taken
             ' relative to dataDir.
             If selectedJSONFile.Contains(Path.DirectorySeparatorChar) Or selectedJSONFile.Contains(Path.AltDirectorySeparatorChar) Then
@@ -167,6 +169,7 @@ Public Class TimeSeriesView
             rtbox_fileinfo.AppendText(info)
 
         Catch ex As Exception
+            SR?.Dispose()
         End Try
 
     End Sub
@@ -192,6 +195,15 @@ Public Class TimeSeriesView
         If String.IsNullOrEmpty(_fnjson) Then Exit Sub
         selectedJSONFile = _fnjson
         readJson()
+        ' An unreadable file shows nothing, and - and + have no other file's commands to step to.
+        If String.IsNullOrEmpty(P.FileNameBase) Then
+            rtbox_fileinfo.Clear()
+            curIcmd = 0
+            maxIcmd = 0
+            setCmdLabel()
+            clearwaveform()
+            Exit Sub
+        End If
         ' Sample count of the whole record, with OnTime and OffTime in ms. Example: 1000 + 1000
         ' ms, stack 2, 1000 Hz gives 2000 * 4 * 2 = 16000.
         nr = ((P.OnTime + P.OffTime) * 4 * P.NoStack * Mainform._basicsetting.SampleRate / 1000) '60Hz cycle

@@ -295,7 +295,11 @@ Public Class colorMap
 
         If IO.File.Exists(Me.selectedAprjFileFull) Then
             SR = New IO.StreamReader(Me.selectedAprjFileFull)
-            Me.Aprj = Serializer.Deserialize(SR, Aprj.GetType)
+            Try
+                Me.Aprj = Serializer.Deserialize(SR, Aprj.GetType)
+            Finally
+                SR.Dispose()
+            End Try
             ' The electrode count is head03_2 + 3, and maxN is the deepest level. checkInsideP,
             ' checkInsideM and setDrawParam all read these values.
             nEl = Me.Aprj.head03_2 + 3
@@ -332,6 +336,11 @@ Public Class colorMap
     ''' </summary>
     Sub readJson()
         Try
+            ' Cleared first, so a file that can't be read leaves no other file's data selected.
+            Me.selectedAprjFile = ""
+            Me.selectedAprjFileFull = ""
+            Me.selectedInvjFile = ""
+            Me.selectedInvjFileFull = ""
             If (Me.selectedJSONFile.Contains(IO.Path.DirectorySeparatorChar) Or selectedJSONFile.Contains(IO.Path.AltDirectorySeparatorChar)) = True Then
                 Me.selectedJSONFileFull = Me.selectedJSONFile
             Else
@@ -351,7 +360,7 @@ Public Class colorMap
             Me.rtbox_fileinfo.Clear()
 
             ' If dataDir does not contain "cRho", IndexOf returns -1 and Substring throws. The
-            ' empty Catch then leaves the info box cleared.
+            ' Catch then leaves the info box cleared.
             Dim ifind As Integer = Me.dataDir.IndexOf("cRho", StringComparison.OrdinalIgnoreCase)
             Dim st1 As String = " Time : " & P.FileNameBase & "  Data Dir : " & Me.dataDir.Substring(ifind)
             Me.rtbox_fileinfo.AppendText(st1 & vbCrLf)
@@ -359,7 +368,7 @@ Public Class colorMap
                 " N=" & CStr(P.MaxN) & " cycleLen=" & CStr(P.CycleLenval) & " Stack=" & CStr(P.NoStack)
             Me.rtbox_fileinfo.AppendText(st1)
         Catch ex As Exception
-
+            SR?.Dispose()
         End Try
     End Sub
     Sub redrawData(ByVal jsonfile As String, ByVal _icmd As Integer)

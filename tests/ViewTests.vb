@@ -91,6 +91,30 @@ Public Class ViewTests
     End Sub
 
     <Fact>
+    Public Sub UnreadableJsonShowsNoOtherFilesData()
+        File.WriteAllText(Path.Combine(Mainform.dirstruct.DCDataDir, "bad.json"), "{""TaskType"": ""DC"", broken")
+        Dim view As colorMap = form.dataView
+        view.rb_viewDCIP.Checked = True
+        view.rb_viewDC.Checked = True
+        view.fileListBox.SelectedIndex = 0
+        FindButton(view.tabPage, "ReCal App Rho").PerformClick()
+        view.fileListBox.SelectedIndex = 2
+        Assert.Contains("No corresponding aprj file", view.tabPage.Controls.OfType(Of RichTextBox)().Single().Text)
+        Assert.False(IsRed(ColourAt(Snapshot(view.pictureBox), 11.25, 3.25, 20)))
+
+        Dim ts As TimeSeriesView = form.viewTS
+        ts.rb_viewDCIP.Checked = True
+        ts.rb_viewDC.Checked = True
+        ts.fileListBox.SelectedIndex = 0
+        ts.fileListBox.SelectedIndex = 2
+        FindButton(ts.tabPage, "+").PerformClick()
+        Assert.Equal("", ts.tabPage.Controls.OfType(Of RichTextBox)().Single().Text)
+        Assert.Equal("TX = 0 / 0", ts.tabPage.Controls.OfType(Of Label)().First(Function(l) l.Text.StartsWith("TX =")).Text)
+        Assert.All(ts.tabPage.Controls.OfType(Of Panel)().SelectMany(Function(p) p.Controls.OfType(Of FormsPlot)()),
+                   Sub(p) Assert.Empty(p.Plot.GetPlottables()))
+    End Sub
+
+    <Fact>
     Public Sub ViewTSPlotsOneCommandAndStepsThroughThem()
         Dim view As TimeSeriesView = form.viewTS
         form.Controls.OfType(Of TabControl)().Single().SelectedTab = view.tabPage
