@@ -724,8 +724,9 @@ Public Class colorMap
             End If
 
             Dim colc As Color = MapRainbowColor(te, cmax, cmin, scale)
-            Dim penTmp As New Pen(colc, 1)
-            gr.DrawLine(penTmp, x0, y0 - i, x1, y1 - i)
+            Using penTmp As New Pen(colc, 1)
+                gr.DrawLine(penTmp, x0, y0 - i, x1, y1 - i)
+            End Using
         Next
         Dim strPX As Integer = xpb + lenCbar + 5
         Dim strPY As Integer = y1 - 5
@@ -842,10 +843,11 @@ Public Class colorMap
                         Dim gy As Integer = y00 + Convert.ToInt32(py * elLen)
                         Dim colc As Color = MapRainbowColor(pv, colorAdj.apprMax, colorAdj.apprMin, colorAdj.apprScale)
 
-                        Dim pn As New Pen(colc, 1)
-                        gr.DrawRectangle(pn, gx, gy, gridWidth, gridHeight)
-                        Dim rect As New Rectangle(gx, gy, gridWidth, gridHeight)
-                        gr.FillRectangle(New SolidBrush(colc), rect)
+                        Using pn As New Pen(colc, 1), brush As New SolidBrush(colc)
+                            gr.DrawRectangle(pn, gx, gy, gridWidth, gridHeight)
+                            Dim rect As New Rectangle(gx, gy, gridWidth, gridHeight)
+                            gr.FillRectangle(brush, rect)
+                        End Using
 
                     End If
                     ival += 1
@@ -867,10 +869,11 @@ Public Class colorMap
                         Dim gy As Integer = y01 + Convert.ToInt32(py * elLen)
                         Dim colc As Color = MapRainbowColor(pv, colorAdj.modrMax, colorAdj.modrMin, colorAdj.modrScale)
 
-                        Dim pn As New Pen(colc, 1)
-                        gr.DrawRectangle(pn, gx, gy, gridWidth, gridHeight)
-                        Dim rect As New Rectangle(gx, gy, gridWidth, gridHeight)
-                        gr.FillRectangle(New SolidBrush(colc), rect)
+                        Using pn As New Pen(colc, 1), brush As New SolidBrush(colc)
+                            gr.DrawRectangle(pn, gx, gy, gridWidth, gridHeight)
+                            Dim rect As New Rectangle(gx, gy, gridWidth, gridHeight)
+                            gr.FillRectangle(brush, rect)
+                        End Using
 
 
                     End If
