@@ -83,7 +83,7 @@ Public Class SubJobList
             EstTime -= (Work(index).Item3.mParam.EstTime + intervalBetweenSubJobs)
 
         ElseIf Work(index).Item3.mParam.TaskType = "IP" Then
-            EstTime -= (Work(index).Item3.mParam.EstTime * 2 + intervalBetweenSubJobs)
+            EstTime -= (Work(index).Item3.mParam.EstTime + intervalBetweenSubJobs)
 
         End If
 

@@ -167,6 +167,8 @@ Public Class JobTests
         jobs.Remove(Mainform.dirstruct.JSONDir & "DC001.json", 0)
         Assert.False(File.Exists(Mainform.dirstruct.JSONDir & "DC001.json"))
         Assert.Equal(250 + intervalBetweenSubJobs, jobs.EstTime)
+        jobs.Remove(Mainform.dirstruct.JSONDir & "IP001.json", 1)
+        Assert.Equal(50, jobs.EstTime)
         jobs.Add(New measureTask("DC"))
         Assert.Equal("DC002.json", jobs.Work(0).Item2)
         Assert.True(File.Exists(Mainform.dirstruct.JSONDir & "DC002.json"))
