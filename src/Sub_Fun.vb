@@ -13,12 +13,13 @@ Module Sub_Fun
     End Function
 
     ''' <summary>
-    ''' Expects three digits just before the last dot; for example "Arr-009.d60" gives 9.
+    ''' Expects three digits just before the last dot; for example "Arr-009.d60" gives 9. A name
+    ''' without a dot gives 0, a number the files, counted from 1, don't use.
     ''' </summary>
     Public Function GetNumberBeforeExtension(fileName As String) As Integer
         Dim lastDotIndex As Integer = fileName.LastIndexOf(".")
         If lastDotIndex = -1 Then
-            Return fileName
+            Return 0
         End If
         Dim numberString As String = fileName.Substring(lastDotIndex - 3, 3)
         Return Integer.Parse(numberString)

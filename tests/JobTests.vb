@@ -204,6 +204,7 @@ Public Class JobTests
         Assert.True(ContainsThreeConsecutiveNumbers("Arr-7-8642"))
         Assert.False(ContainsThreeConsecutiveNumbers("Arr-7-86.d60"))
         Assert.Equal(9, GetNumberBeforeExtension("Arr-009.d60"))
+        Assert.Equal(0, GetNumberBeforeExtension("Arr"))
         Assert.Equal("Arr-009.d60", InsertNumberBeforeExtension("Arr-.d60", "009"))
         Assert.Equal("a.b7.d60", InsertNumberBeforeExtension("a.b.d60", "7"))
         Assert.Equal("Arr-7-8642", InsertNumberBeforeExtension("Arr-7-8642", "009"))
