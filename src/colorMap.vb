@@ -298,6 +298,7 @@ Public Class colorMap
             Try
                 Me.Aprj = Serializer.Deserialize(SR, Aprj.GetType)
             Finally
+                SR.Close()
                 SR.Dispose()
             End Try
             ' The electrode count is head03_2 + 3, and maxN is the deepest level. checkInsideP,
@@ -305,8 +306,6 @@ Public Class colorMap
             nEl = Me.Aprj.head03_2 + 3
             maxN = Me.Aprj.head03_1
             gridAgain = True
-            SR.Close()
-            SR.Dispose()
             ' A Rhoamin of 0 is treated as not stored, so both limits are recomputed from Rhoa01.
             ' This must happen before findnearestindex, which reads them.
             If Me.Aprj.Rhoamin = 0 Then
