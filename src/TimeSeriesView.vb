@@ -213,9 +213,9 @@ Public Class TimeSeriesView
         nc = Mainform._basicsetting.nCols - 1
         Dim fn As String
         If P.TaskType = "DC" Then
-            fn = Path.Combine(Mainform.Dirstruct.DCProcessedDir, P.FileNameBase + ".d60")
+            fn = Path.Combine(Mainform.dirstruct.DCProcessedDir, P.FileNameBase + ".d60")
         Else
-            fn = Path.Combine(Mainform.Dirstruct.IPProcessedDir, P.FileNameBase + ".d60") 'present filenames are same for DC and IP for example Arr-7-8642-09.d20
+            fn = Path.Combine(Mainform.dirstruct.IPProcessedDir, P.FileNameBase + ".d60") 'present filenames are same for DC and IP for example Arr-7-8642-09.d20
         End If
         If Not File.Exists(fn) Then
             If String.IsNullOrEmpty(selectedJSONFile) Then Exit Sub
@@ -246,17 +246,17 @@ Public Class TimeSeriesView
         Try
             rtbox_fileinfo.Clear()
             If rb_viewDC.Checked Then
-                setFileListBox(Path.Combine(Mainform.Dirstruct.HomeDir, sysListBox.SelectedItem, "DataDC"))
+                setFileListBox(Path.Combine(Mainform.dirstruct.HomeDir, sysListBox.SelectedItem, "DataDC"))
                 Debug.WriteLine(" viewDC selected")
                 clearwaveform()
             ElseIf rb_viewDCIP.Checked Then
-                setFileListBox(Path.Combine(Mainform.Dirstruct.HomeDir, sysListBox.SelectedItem, "DataIP"))
+                setFileListBox(Path.Combine(Mainform.dirstruct.HomeDir, sysListBox.SelectedItem, "DataIP"))
                 Debug.WriteLine(" viewDCIP selected")
                 clearwaveform()
             Else
                 ' Checking rb_viewDC raises CheckedChanged, which runs this handler again.
                 rb_viewDC.Checked = True
-                setFileListBox(Path.Combine(Mainform.Dirstruct.HomeDir, sysListBox.SelectedItem, "DataDC"))
+                setFileListBox(Path.Combine(Mainform.dirstruct.HomeDir, sysListBox.SelectedItem, "DataDC"))
             End If
         Catch ex As Exception
         End Try

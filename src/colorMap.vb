@@ -481,14 +481,14 @@ Public Class colorMap
         Try
             Me.rtbox_fileinfo.Clear()
             If Me.rb_viewDC.Checked Then
-                setFileListBox(IO.Path.Combine(Mainform.Dirstruct.HomeDir, CStr(sysListBox.SelectedItem), "DataDC"))
+                setFileListBox(IO.Path.Combine(Mainform.dirstruct.HomeDir, CStr(sysListBox.SelectedItem), "DataDC"))
             ElseIf Me.rb_viewDCIP.Checked Then
-                setFileListBox(IO.Path.Combine(Mainform.Dirstruct.HomeDir, CStr(sysListBox.SelectedItem), "DataIP"))
+                setFileListBox(IO.Path.Combine(Mainform.dirstruct.HomeDir, CStr(sysListBox.SelectedItem), "DataIP"))
             Else
                 ' With neither button checked, DC is forced. Setting Checked re-enters this
                 ' handler.
                 Me.rb_viewDC.Checked = True
-                setFileListBox(IO.Path.Combine(Mainform.Dirstruct.HomeDir, CStr(sysListBox.SelectedItem), "DataDC"))
+                setFileListBox(IO.Path.Combine(Mainform.dirstruct.HomeDir, CStr(sysListBox.SelectedItem), "DataDC"))
             End If
 
         Catch ex As Exception

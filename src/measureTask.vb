@@ -153,7 +153,7 @@ Public Class measureTask
     Public Sub EstimateTime()
         ' Uses NoCmd, so call this only after the command table is built. The Single product is
         ' rounded into an Integer, e.g. 2 s cycle × 150 commands × 1 stack × multiplier 1 = 300 s.
-        mParam.EstTime = mParam.CycleLenVal * mParam.noCmd * mParam.noStack * esttimeMult 'sec
+        mParam.EstTime = mParam.CycleLenVal * mParam.NoCmd * mParam.NoStack * esttimeMult 'sec
     End Sub
     ''' <summary>
     ''' Cmds and electrodes are arrays, so cParam shares them with mParam. A later ReDim in MakeCmd
@@ -164,24 +164,24 @@ Public Class measureTask
         cParam.TaskType = mParam.TaskType
         cParam.JSONDir = mParam.JSONDir
         cParam.DataDir = mParam.DataDir
-        cParam.FileNameBase = mParam.fileNameBase
+        cParam.FileNameBase = mParam.FileNameBase
         cParam.MaxN = mParam.MaxN
-        cParam.CycleLenval = mParam.CycleLenval
-        cParam.maxVval = mParam.maxVval
-        cParam.maxIval = mParam.maxIval
+        cParam.CycleLenval = mParam.CycleLenVal
+        cParam.MaxVval = mParam.MaxVval
+        cParam.MaxIval = mParam.MaxIval
         cParam.OnTime = mParam.OnTime
         cParam.OffTime = mParam.OffTime
-        cParam.NoStack = mParam.noStack
-        cParam.noCmd = mParam.noCmd
-        cParam.Cmds = mParam.cmds
-        cParam.NoAdChUse = mParam.noAdChUse
+        cParam.NoStack = mParam.NoStack
+        cParam.NoCmd = mParam.NoCmd
+        cParam.Cmds = mParam.Cmds
+        cParam.NoAdChUse = mParam.NoAdChUse
         cParam.Arraytype = mParam.Arraytype
         cParam.ElStart = mParam.ElStart
         cParam.ElEnd = mParam.ElEnd
         cParam.ElInc = mParam.ElInc
         cParam.Elspacing = mParam.Elspacing
         cParam.electrodes = mParam.electrodes
-        cParam.MUX = mParam.mux
+        cParam.MUX = mParam.MUX
         cParam.relay2023 = mParam.relay2023
     End Sub
     Public Sub ResetStartDate()
@@ -472,7 +472,7 @@ Public Class measureTask
             For i = 0 To nEl - 4
                 noMeasure += Math.Ceiling(mParam.NoCh(i) / mParam.NoAdChUse)
             Next
-            ReDim mParam.cmds(noMeasure - 1, mParam.NoAdChUse + 2)
+            ReDim mParam.Cmds(noMeasure - 1, mParam.NoAdChUse + 2)
             Dim noCmd As Integer = 0 'count stack
             Dim k As Integer = 0 'count command
             mParam.NoCmd = 0
