@@ -212,7 +212,7 @@ Public Class measureTask
         ' inclusive.
         Dim nBox As Integer = CInt((nEl - 1) / mParam.MaxN)
         Dim noMeasure As Integer
-        Dim noCmd As Integer
+        Dim chOffset As Integer
         'Make commands for each box
         ReDim mParam.Cmd1(nBox, mParam.MaxN + 2) 'set command data
         ReDim mParam.NoCh(nBox)
@@ -238,26 +238,26 @@ Public Class measureTask
             noMeasure += Math.Ceiling(mParam.NoCh(i) / mParam.NoAdChUse)
         Next
         ReDim mParam.Cmds(noMeasure - 1, mParam.NoAdChUse + 2)
-        noCmd = 0 'count stack
+        chOffset = 0
         Dim k As Integer = 0 'count command
         mParam.NoCmd = 0
         For i = 0 To nBox
-            ' Each Cmd1 row is cut into chunks of NoAdChUse channels; noCmd is the column offset
+            ' Each Cmd1 row is cut into chunks of NoAdChUse channels; chOffset is the column offset
             ' into that row.
             For j = 0 To Math.Ceiling(mParam.NoCh(i) / mParam.NoAdChUse) - 1
                 mParam.Cmds(k, 0) = mParam.Cmd1(i, 0)
                 mParam.Cmds(k, 1) = mParam.Cmd1(i, 1)
                 ' The upper bound is inclusive, so a chunk takes NoAdChUse+1 electrodes and shares
                 ' its last one with the next chunk. E.g. NoAdChUse 10, NoCh 15: the first chunk
-                ' takes Cmd1 columns 2..12, the second 12..17, then noCmd 20 ≥ 15 resets to 0 for
+                ' takes Cmd1 columns 2..12, the second 12..17, then chOffset 20 ≥ 15 resets to 0 for
                 ' the next row.
-                For n = noCmd + 2 To Math.Min(mParam.NoAdChUse + noCmd + 2, mParam.NoCh(i) + 2) '2023
-                    mParam.Cmds(k, n - noCmd) = mParam.Cmd1(i, n)
+                For n = chOffset + 2 To Math.Min(mParam.NoAdChUse + chOffset + 2, mParam.NoCh(i) + 2) '2023
+                    mParam.Cmds(k, n - chOffset) = mParam.Cmd1(i, n)
                 Next
                 mParam.NoCmd += 1
-                noCmd += mParam.NoAdChUse
+                chOffset += mParam.NoAdChUse
                 k += 1
-                If noCmd >= mParam.NoCh(i) Then noCmd = 0
+                If chOffset >= mParam.NoCh(i) Then chOffset = 0
             Next
         Next
     End Sub
@@ -398,20 +398,20 @@ Public Class measureTask
             noMeasure += Math.Ceiling(mParam.NoCh(i) / mParam.NoAdChUse)
         Next
         ReDim mParam.Cmds(noMeasure - 1, mParam.NoAdChUse + 2)
-        Dim noCmd As Integer = 0 'count stack
+        Dim chOffset As Integer = 0
         Dim k As Integer = 0 'count command
         mParam.NoCmd = 0
         For i = 0 To nEl - 4
             For j = 0 To Math.Ceiling(mParam.NoCh(i) / mParam.NoAdChUse) - 1
                 mParam.Cmds(k, 0) = mParam.Cmd1(i, 0)
                 mParam.Cmds(k, 1) = mParam.Cmd1(i, 1)
-                For n = noCmd + 2 To Math.Min(mParam.NoAdChUse + noCmd + 2, mParam.NoCh(i) + 2)
-                    mParam.Cmds(k, n - noCmd) = mParam.Cmd1(i, n)
+                For n = chOffset + 2 To Math.Min(mParam.NoAdChUse + chOffset + 2, mParam.NoCh(i) + 2)
+                    mParam.Cmds(k, n - chOffset) = mParam.Cmd1(i, n)
                 Next
                 mParam.NoCmd += 1
-                noCmd += mParam.NoAdChUse
+                chOffset += mParam.NoAdChUse
                 k += 1
-                If noCmd >= mParam.NoCh(i) Then noCmd = 0
+                If chOffset >= mParam.NoCh(i) Then chOffset = 0
             Next
         Next
     End Sub
@@ -446,7 +446,7 @@ Public Class measureTask
                 noMeasure += Math.Ceiling(mParam.NoCh(i) / mParam.NoAdChUse)
             Next
             ReDim mParam.Cmds(noMeasure - 1, mParam.NoAdChUse * 2 + 2)
-            Dim noCmd As Integer = 0 'count stack
+            Dim chOffset As Integer = 0
             Dim k As Integer = 0 'count command
             mParam.NoCmd = 0
             For i = 0 To nEl - 4
@@ -456,15 +456,15 @@ Public Class measureTask
                     ' At most NoAdChUse potential electrodes per command. Each goes in an even
                     ' column from 2, with the final electrode, Cmd1 column MaxN+2, in the odd column
                     ' after it.
-                    For n = noCmd + 2 To Math.Min(mParam.NoAdChUse + noCmd + 2, mParam.NoCh(i) + 2) - 1
+                    For n = chOffset + 2 To Math.Min(mParam.NoAdChUse + chOffset + 2, mParam.NoCh(i) + 2) - 1
                         'parallel connection for final electrode
-                        mParam.Cmds(k, (n - noCmd - 1) * 2) = mParam.Cmd1(i, n) '1,8,10,11
-                        mParam.Cmds(k, (n - noCmd - 1) * 2 + 1) = mParam.Cmd1(i, mParam.MaxN + 2)
+                        mParam.Cmds(k, (n - chOffset - 1) * 2) = mParam.Cmd1(i, n) '1,8,10,11
+                        mParam.Cmds(k, (n - chOffset - 1) * 2 + 1) = mParam.Cmd1(i, mParam.MaxN + 2)
                     Next
                     mParam.NoCmd += 1
-                    noCmd += mParam.NoAdChUse
+                    chOffset += mParam.NoAdChUse
                     k += 1
-                    If noCmd >= mParam.NoCh(i) Then noCmd = 0
+                    If chOffset >= mParam.NoCh(i) Then chOffset = 0
                 Next
             Next
         Else
@@ -473,7 +473,7 @@ Public Class measureTask
                 noMeasure += Math.Ceiling(mParam.NoCh(i) / mParam.NoAdChUse)
             Next
             ReDim mParam.Cmds(noMeasure - 1, mParam.NoAdChUse + 2)
-            Dim noCmd As Integer = 0 'count stack
+            Dim chOffset As Integer = 0
             Dim k As Integer = 0 'count command
             mParam.NoCmd = 0
             For i = 0 To nEl - 4
@@ -482,15 +482,15 @@ Public Class measureTask
                     mParam.Cmds(k, 1) = mParam.Cmd1(i, 1)
                     ' The bound is exclusive, so chunks do not share electrodes here. E.g.
                     ' NoAdChUse 10, NoCh 15: Cmd1 columns 2..11, then 12..16.
-                    For n = noCmd + 2 To Math.Min(mParam.NoAdChUse + noCmd + 2, mParam.NoCh(i) + 2) - 1
-                        mParam.Cmds(k, n - noCmd) = mParam.Cmd1(i, n)
+                    For n = chOffset + 2 To Math.Min(mParam.NoAdChUse + chOffset + 2, mParam.NoCh(i) + 2) - 1
+                        mParam.Cmds(k, n - chOffset) = mParam.Cmd1(i, n)
                     Next
                     'parallel connection for final electrode
                     mParam.Cmds(k, mParam.NoAdChUse + 2) = mParam.Cmd1(i, mParam.MaxN + 2)
                     mParam.NoCmd += 1
-                    noCmd += mParam.NoAdChUse
+                    chOffset += mParam.NoAdChUse
                     k += 1
-                    If noCmd >= mParam.NoCh(i) Then noCmd = 0
+                    If chOffset >= mParam.NoCh(i) Then chOffset = 0
                 Next
             Next
         End If
