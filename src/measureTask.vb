@@ -13,7 +13,7 @@ Public Class measureTask
     ' electrodes (object to convert set of startE to endE and incremental, array
     ' saved on the file or not
     Structure MeasureParameter
-        Public TaskType As String 'DC or PI
+        Public TaskType As String 'DC or IP
         Public JSONDir As String
         Public DataDir As String
         Public FileNameBase As String
@@ -56,7 +56,7 @@ Public Class measureTask
     ' from the task params. New file name with time,
     ' expanded command for switch transfer (by reclassify electorodes)
     Structure ControlParameter
-        Public TaskType As String 'DC or PI
+        Public TaskType As String 'DC or IP
         Public Arraytype As Integer
         Public MUX As Integer
         Public ElStart As Integer
