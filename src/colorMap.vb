@@ -340,7 +340,7 @@ Public Class colorMap
             Me.selectedAprjFileFull = ""
             Me.selectedInvjFile = ""
             Me.selectedInvjFileFull = ""
-            If (Me.selectedJSONFile.Contains(IO.Path.DirectorySeparatorChar) Or selectedJSONFile.Contains(IO.Path.AltDirectorySeparatorChar)) = True Then
+            If Me.selectedJSONFile.Contains(IO.Path.DirectorySeparatorChar) Or selectedJSONFile.Contains(IO.Path.AltDirectorySeparatorChar) Then
                 Me.selectedJSONFileFull = Me.selectedJSONFile
             Else
                 Me.selectedJSONFileFull = IO.Path.Combine(Me.dataDir, Me.selectedJSONFile)
@@ -437,7 +437,7 @@ Public Class colorMap
         Else
             Me.fileListBox.Items.Clear()
             For Each fn As String In fileArray
-                Me.fileListBox.Items.Add((IO.Path.GetFileName((fn))))
+                Me.fileListBox.Items.Add(IO.Path.GetFileName(fn))
             Next
         End If
     End Sub
@@ -641,8 +641,8 @@ Public Class colorMap
                         ' and kn 1. Other array types draw no marks.
                         Dim km As Single = (j + 1 + j + 1 + i) / 2
                         Dim kn As Single = 1 + (i - 1) * 0.5
-                        Dim xp As Integer = baseUnit + Int(CInt((km - 1) * elLen))
-                        Dim yp As Integer = baseUnit + Int(CInt(kn * elLen))
+                        Dim xp As Integer = baseUnit + CInt((km - 1) * elLen)
+                        Dim yp As Integer = baseUnit + CInt(kn * elLen)
                         gr.DrawEllipse(dashPen, xp, yp, 2, 2)
                     Next
                 Next
@@ -1021,7 +1021,7 @@ Public Class colorMap
         Me.lab_appR.Location = New Point(bx1, 5)
         lab_Model.Location = New Point(bx1 + wb1 + dw, 5)
         lab_scale.Location = New Point(2 * dw * 0, by1 + dw)
-        lab_min.Location = New Point(2 * dw * 0, by1 + +hb + dw + dw)
+        lab_min.Location = New Point(2 * dw * 0, by1 + hb + dw + dw)
         lab_max.Location = New Point(2 * dw * 0, by1 + 2 * (hb + dw) + dw)
         lab_appR.Size = New Size(wb1, 20)
         lab_Model.Size = New Size(wb1, 20)
