@@ -1169,7 +1169,7 @@ Public Class colorMap
     Private Sub setDrawParam()
         elLen = CInt(baseUnit * zoomV)
         pictureBoxWidth = (baseUnit * 2) + Convert.ToInt32(baseUnit * (nEl - 1)) + (baseUnit * 4)
-        If nEl < 24 Then pictureBoxWidth = (baseUnit * 2) + Convert.ToInt32(baseUnit * (nEl0 - 1)) + (baseUnit * 4)
+        If nEl < nEl0 Then pictureBoxWidth = (baseUnit * 2) + Convert.ToInt32(baseUnit * (nEl0 - 1)) + (baseUnit * 4)
         pictureBoxHeight = (baseUnit * 14) + 0
     End Sub
 
