@@ -417,7 +417,6 @@ Public Class colorMap
         Me.Inversion.Enabled = True
         ' Reloads after the run so a newly written invj file is picked up.
         Me.redrawData()
-        Dim outpExitCode = outp.ExitCode
         outp.Close()
         outp.Dispose()
 
@@ -606,7 +605,6 @@ Public Class colorMap
         Dim gridPen As New Pen(Color.Gray, 0.75)
         Dim dfont As New Font("Arialnarrow", 7)
         Dim dBrush As New SolidBrush(Color.Black)
-        Dim dsf As New StringFormat()
         gr.DrawLine(dashPen, x0, y00, x1, y00)
         gr.DrawLine(dashPen, x0, y01, x1, y01)
         Dim ytick0 As Integer = y00 - tickLen / 2
@@ -659,7 +657,6 @@ Public Class colorMap
     Private Sub drawcbar(ByRef gr As Graphics, ByVal dFont As Font, ByVal dBrush As Brush, ByVal iloc As Integer)
 
         Dim xl, xpb, lenCbar, xspace, ypbase As Integer
-        Dim dashPen As New Pen(Color.Black, 1)
         Dim gridPen As New Pen(Color.Gray, 0.75)
         xspace = 20
         xpb = Me.x1 + xspace
@@ -805,8 +802,6 @@ Public Class colorMap
         Try
             If String.IsNullOrEmpty(Me.selectedJSONFile) Then Exit Sub
             Dim gr As Graphics = e.Graphics
-            Dim pictureBoxWidth As Integer = pictureBox.Width
-            Dim pictureBoxHeight As Integer = pictureBox.Height
             Dim paramP As New GridParam With {.stepV = 0.25, .radius = 1.5, .noNeighbors = 3, .power = 2}
             Dim paramM As New GridParam With {.stepV = 0.25, .radius = 3, .noNeighbors = 4, .power = 2}
 
