@@ -66,7 +66,6 @@ Public Class Mainform
     Public Class switchBox
         Public noSB As Integer
         Public relayNo As Integer(,)
-        Public GroupID As Integer()
     End Class
 
     Public Shared _basicsetting As basicSetting = JsonConvert.DeserializeObject(Of basicSetting)(

@@ -304,7 +304,6 @@ Public Class measureTask
     Public Sub MakeCmd(ByRef SB As Mainform.switchBox, ByVal nRelay As Integer)
         Dim nSwitchbox As Integer = SB.noSB
         Dim RelayNo(,) As Integer = SB.relayNo
-        Dim GroupID() As Integer = SB.GroupID
         Dim relay1() As Integer, relay2() As Integer
         Dim nEl As Integer = 0 'total no electrodes
         Dim counter As Integer

@@ -33,7 +33,7 @@ Public Module Device
         task.mParam.MUX = mux(arraytype)
         task.mParam.ElStart = 1
         task.mParam.ElEnd = 24
-        Dim sb As New Mainform.switchBox With {.noSB = 2, .relayNo = {{1, 12, 0, 0}, {24, 13, 0, 0}}, .GroupID = {0, 0}}
+        Dim sb As New Mainform.switchBox With {.noSB = 2, .relayNo = {{1, 12, 0, 0}, {24, 13, 0, 0}}}
         task.MakeCmd(sb, 24)
         task.EstimateTime()
         Dim dataDir As String = If(taskType = "IP", Mainform.dirstruct.IPDataDir, Mainform.dirstruct.DCDataDir)
