@@ -451,16 +451,16 @@ Public Class TimeSeriesView
             .Width = 120
         End With
 
-        Dim fileinfoTop As Integer = 30
+        Dim rbOffset As Integer = 30
         With rb_viewDC
             .Left = syslistLabel.Left
-            .Top = sysListBox.Top + fileinfoTop
+            .Top = sysListBox.Top + rbOffset
             .Text = "DC"
         End With
 
         With rb_viewDCIP
             .Left = sysListBox.Left
-            .Top = sysListBox.Top + fileinfoTop
+            .Top = sysListBox.Top + rbOffset
             .Text = "DCIP"
         End With
 

@@ -1040,8 +1040,8 @@ Public Class colorMap
     End Sub
     Private Sub setButtons()
 
-        Dim wb As Integer = 30
-        Dim hb As Integer = 64
+        Dim btnHeight As Integer = 30
+        Dim btnTop As Integer = 64
         Dim bx As Integer = scrollPanel.Width + 20
         Dim wc = 40
         Dim wd = 90
@@ -1049,30 +1049,30 @@ Public Class colorMap
             .Text = "-"
             .Width = wc
             .Left = bx
-            .Top = hb
-            .Height = wb
+            .Top = btnTop
+            .Height = btnHeight
         End With
 
         With pP
             .Text = "+"
             .Width = wc
             .Left = bx + wc
-            .Top = hb
-            .Height = wb
+            .Top = btnTop
+            .Height = btnHeight
         End With
         With Me.ReCalApp
             .Text = "ReCal App Rho"
             .Left = bx + wc * 2
-            .Top = hb
+            .Top = btnTop
             .Width = wd
-            .Height = wb
+            .Height = btnHeight
         End With
         With Me.Inversion
             .Text = "Inversion"
             .Left = bx + wc * 2 + wd
-            .Top = hb
+            .Top = btnTop
             .Width = wd - 10
-            .Height = wb
+            .Height = btnHeight
         End With
 
     End Sub
@@ -1122,15 +1122,15 @@ Public Class colorMap
             .Height = 20
             .Width = 120
         End With
-        Dim rbw As Integer = 30
+        Dim rbOffset As Integer = 30
         With Me.rb_viewDC
             .Left = syslistLabel.Left
-            .Top = sysListBox.Top + rbw
+            .Top = sysListBox.Top + rbOffset
             .Text = "DC"
         End With
         With Me.rb_viewDCIP
             .Left = Me.sysListBox.Left
-            .Top = sysListBox.Top + rbw
+            .Top = sysListBox.Top + rbOffset
             .Text = "DCIP"
         End With
         If rb_viewDC.Checked = False And rb_viewDCIP.Checked = False Then Me.rb_viewDC.Checked = True
